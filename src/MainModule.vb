@@ -82,7 +82,7 @@ Module MainModule
                 ' Val gives 0 for non-numeric text. Port 0 lets the system pick a listening port.
                 LocalPort = Val(myPpo)
             End If
-            If myPpo <> "" Then
+            If myDsp <> "" Then
                 ConsoleDsp = Val(myDsp)
             End If
             '
