@@ -80,17 +80,12 @@ Public Class RelayTests
             Assert.Contains("認証プロキシサーバへの接続に失敗しました。", text)
             Assert.DoesNotContain(Started, text)
         End Using
-        Dim taken As New TcpListener(IPAddress.Loopback, 0)
-        taken.Start()
-        Try
-            Using up As New Upstream, run As New ProgramRun("127.0.0.1:" & up.Port, CType(taken.LocalEndpoint, IPEndPoint).Port.ToString())
-                Dim text As String = run.WaitForExit()
-                Assert.Contains("ローカルポートのオープンに失敗しました。", text)
-                Assert.DoesNotContain(Started, text)
-            End Using
-        Finally
-            taken.Stop()
-        End Try
+        ' The upstream's own port is the local port that is already taken.
+        Using up As New Upstream, run As New ProgramRun("127.0.0.1:" & up.Port, up.Port.ToString())
+            Dim text As String = run.WaitForExit()
+            Assert.Contains("ローカルポートのオープンに失敗しました。", text)
+            Assert.DoesNotContain(Started, text)
+        End Using
     End Sub
     '
     ' Starts the program in front of a new upstream, sends the parts from one client with a pause
