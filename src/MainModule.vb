@@ -207,8 +207,8 @@ Module MainModule
         '
         '  ローカル用認証系
         Private Sub ClientCallback(ByVal ar As System.IAsyncResult)
-            ' LockObj is Shared, so only one callback in the whole process runs at a time, across
-            ' all connections.
+            ' LockObj belongs to this connection, so its two callbacks run one at a time and a
+            ' blocked write holds up no other connection.
             SyncLock LockObj
                 Try
                     '
@@ -407,7 +407,7 @@ Module MainModule
         End Structure
         '
         Private Shared no As Integer = 0
-        Private Shared LockObj As New Object
+        Private LockObj As New Object
         '
         Private AP As AsyncParam
     End Class

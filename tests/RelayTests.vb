@@ -37,6 +37,9 @@ Public Class RelayTests
         Dim r = Relay("user:p@ss@", "", {Request}, Request.Length + Header.Length + 2)
         Assert.Equal(Request.Insert(Request.IndexOf(vbCrLf), vbCrLf & Header), r.Upstream)
         Assert.Equal(Answer, r.Client)
+        ' Another client that stops reading a long answer holds up no one else.
+        r = Relay("user:p@ss@", "", {Request}, Request.Length + Header.Length + 2, flood:=16 * 1024 * 1024)
+        Assert.Equal(Answer, r.Client)
     End Sub
     '
     <Theory>
@@ -91,12 +94,20 @@ Public Class RelayTests
     ' Starts the program in front of a new upstream, sends the parts from one client with a pause
     ' between them so each is read on its own, and returns what the upstream received (up to
     ' upstreamLength bytes), what came back to the client, and the program's output once it
-    ' matches shown.
+    ' matches shown. With flood, a first client sends the same request, is answered with that
+    ' many bytes and stops reading after the first.
     Private Function Relay(ByVal account As String, ByVal dsp As String, ByVal parts As String(),
-                           ByVal upstreamLength As Integer, Optional ByVal shown As String = Started) As (Upstream As String, Client As String, Output As String)
+                           ByVal upstreamLength As Integer, Optional ByVal shown As String = Started,
+                           Optional ByVal flood As Integer = 0) As (Upstream As String, Client As String, Output As String)
         Dim port As Integer = FreePort()
-        Using up As New Upstream, run As New ProgramRun(account & "127.0.0.1:" & up.Port, port.ToString(), dsp)
+        Using up As New Upstream, run As New ProgramRun(account & "127.0.0.1:" & up.Port, port.ToString(), dsp), stalled As New TcpClient
             run.WaitFor(Started)
+            If flood > 0 Then
+                up.Serve(upstreamLength, New String("x"c, flood))
+                stalled.Connect(IPAddress.Loopback, port)
+                stalled.GetStream().Write(Encoding.ASCII.GetBytes(String.Concat(parts)))
+                stalled.GetStream().ReadByte()
+            End If
             Dim received As Task(Of String) = up.Serve(upstreamLength, Answer)
             Using client As New TcpClient
                 client.NoDelay = True
