@@ -104,6 +104,7 @@ Public Class RelayTests
             run.WaitFor(Started)
             If flood > 0 Then
                 up.Serve(upstreamLength, New String("x"c, flood))
+                stalled.ReceiveTimeout = 10000
                 stalled.Connect(IPAddress.Loopback, port)
                 stalled.GetStream().Write(Encoding.ASCII.GetBytes(String.Concat(parts)))
                 stalled.GetStream().ReadByte()
