@@ -33,7 +33,7 @@ Module MainModule
 
         Try
             Dim myCmd As String = ""
-            Dim myPpo As String = ""
+            Dim myPort As String = ""
             Dim myDsp As String = ""
             '
             Dim myArgs As String() = Environment.GetCommandLineArgs()
@@ -47,7 +47,7 @@ Module MainModule
                 End
             End If
             If UBound(myArgs) >= 1 Then myCmd = myArgs(1)
-            If UBound(myArgs) >= 2 Then myPpo = myArgs(2)
+            If UBound(myArgs) >= 2 Then myPort = myArgs(2)
             If UBound(myArgs) >= 3 Then myDsp = myArgs(3)
             '
             ' myCmd = user:pass@localhost:8080 の形
@@ -78,9 +78,9 @@ Module MainModule
             If ss5(1) <> "" Then
                 ProxyPort = Val(ss5(1))
             End If
-            If myPpo <> "" Then
+            If myPort <> "" Then
                 ' Val gives 0 for non-numeric text. Port 0 lets the system pick a listening port.
-                LocalPort = Val(myPpo)
+                LocalPort = Val(myPort)
             End If
             If myDsp <> "" Then
                 ConsoleDsp = Val(myDsp)
