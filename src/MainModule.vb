@@ -59,24 +59,24 @@ Module MainModule
             ' The last "@" is used, so the password may itself contain "@".
             Dim p1 As Integer = pat.LastIndexOf("@")
             '
-            Dim si As String() = {"", ""}
-            si(0) = pat.Substring(0, p1)
-            si(1) = pat.Substring(p1 + 1)
+            Dim userServer As String() = {"", ""}
+            userServer(0) = pat.Substring(0, p1)
+            userServer(1) = pat.Substring(p1 + 1)
             '
-            Dim ss5 As String() = Split(si(1) & ":", ":")
+            Dim serverPort As String() = Split(userServer(1) & ":", ":")
             '
-            If si(0) <> "" Then
-                MyUserPass_Org = si(0)
+            If userServer(0) <> "" Then
+                MyUserPass_Org = userServer(0)
                 Dim Byt As Byte() = System.Text.Encoding.ASCII.GetBytes(MyUserPass_Org)
                 ' For example, "user:pass" becomes "Proxy-Authorization:Basic dXNlcjpwYXNz". There
                 ' is no trailing CRLF because the splice supplies it.
                 MyUserPass = "Proxy-Authorization:Basic " & Convert.ToBase64String(Byt)
             End If
-            If ss5(0) <> "" Then
-                ProxyServer = ss5(0)
+            If serverPort(0) <> "" Then
+                ProxyServer = serverPort(0)
             End If
-            If ss5(1) <> "" Then
-                ProxyPort = Val(ss5(1))
+            If serverPort(1) <> "" Then
+                ProxyPort = Val(serverPort(1))
             End If
             If myPort <> "" Then
                 ' Val gives 0 for non-numeric text. Port 0 lets the system pick a listening port.
