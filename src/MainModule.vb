@@ -105,9 +105,8 @@ Module MainModule
 
             '  ローカルポートオープン
             ErrorLine = 902
-            Dim CPort As Integer = LocalPort
             ' Bound to loopback, so only clients on this machine can reach the relay.
-            Dim myEndPoint As New System.Net.IPEndPoint(System.Net.IPAddress.Loopback, CPort)
+            Dim myEndPoint As New System.Net.IPEndPoint(System.Net.IPAddress.Loopback, LocalPort)
             ErrorLine = 903
             MyListener = New TcpListener(myEndPoint)
             MyListener.Start()
